@@ -229,7 +229,7 @@ Class CMD_Serv
         ErrorControl_S.Value = ErrorControl
         ExitCode_S.Value = ExitCode
         ' An unset InstallDate is stored as 1/1/1900, because datetime cannot go below 1753.
-        InstallDate_S.Value = IIf(InstallDate.ToString = "1/1/0001 12:00:00 AM", CDate("#1/1/1900#"), InstallDate)
+        InstallDate_S.Value = IIf(InstallDate = Date.MinValue, CDate("#1/1/1900#"), InstallDate)
         Name_S.Value = Name
         PathName_S.Value = PathName
         ProcessId_S.Value = ProcessId
