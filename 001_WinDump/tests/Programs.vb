@@ -20,8 +20,8 @@ Module Programs
         Return Dir
     End Function
 
-    ''' <summary>Runs the program with no standard input and returns what it printed.</summary>
-    Public Function Run(Registry As String, Exe As String, ParamArray Args() As String) As String
+    ''' <summary>Runs the program with the given standard input (and WMI_DATA, where given) and returns what it printed.</summary>
+    Public Function Run(Registry As String, Input As String, WmiData As String, Exe As String, ParamArray Args() As String) As String
         Dim Info As New ProcessStartInfo("mono") With {.WorkingDirectory = Bin, .UseShellExecute = False,
             .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
         Info.ArgumentList.Add(Exe)
@@ -29,7 +29,9 @@ Module Programs
             Info.ArgumentList.Add(Arg)
         Next
         Info.Environment("MONO_REGISTRY_PATH") = Registry
+        If WmiData IsNot Nothing Then Info.Environment("WMI_DATA") = WmiData
         Using P As Process = Process.Start(Info)
+            P.StandardInput.Write(Input)
             P.StandardInput.Close()
             Dim Errors = P.StandardError.ReadToEndAsync()
             Dim Output As String = P.StandardOutput.ReadToEnd()

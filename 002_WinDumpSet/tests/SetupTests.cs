@@ -1,4 +1,7 @@
+using System;
+using System.Diagnostics;
 using System.Linq;
+using System.Threading;
 using Xunit;
 
 public class SetupTests
@@ -45,5 +48,39 @@ public class SetupTests
         Assert.Contains("Не удалось создать таблицы в указанной базе: ", output);
         Assert.Contains("already exists", output);
         Assert.Equal(server.ConnectionString(), StandIn.Registry(registry)["WinDump_CN"]);
+    }
+
+    [Fact]
+    public void AnsweringYesStartsTheScanNumberedOne()
+    {
+        using var server = new StandIn();
+        var registry = Programs.TempFolder();
+        var info = Programs.StartInfo(registry, "WinDumpSet.exe", server.ConnectionString());
+        // In a process group of its own, so that WinDump, which it starts, is stopped with it.
+        info.FileName = "setsid";
+        info.ArgumentList.Insert(0, "mono");
+        info.Environment["MONO_PATH"] = Programs.Bin;
+        using var setup = Process.Start(info);
+        try
+        {
+            _ = setup.StandardOutput.ReadToEndAsync();
+            _ = setup.StandardError.ReadToEndAsync();
+            setup.StandardInput.Write("Y\n");
+            setup.StandardInput.Close();
+
+            // Started with no argument, WinDump scans all of /: seeing its first rows is enough.
+            Assert.True(SpinWait.SpinUntil(() => Try(() => server.Query("select Num from MyGAC").Count > 0), TimeSpan.FromSeconds(60)));
+            Assert.All(server.Query("select Num from MyGAC"), row => Assert.Equal(1L, row[0]));
+            Assert.Equal("1", StandIn.Registry(registry)["WinDump"]);
+        }
+        finally
+        {
+            Process.Start("kill", $"-KILL -- -{setup.Id}").WaitForExit();
+        }
+    }
+
+    static bool Try(Func<bool> condition)
+    {
+        try { return condition(); } catch (Exception) { return false; }
     }
 }
