@@ -31,7 +31,8 @@ Public Class ScanTests
 
             Assert.Contains("Завершено.", Output)
             Assert.DoesNotContain("Не удалось", Output)
-            Assert.Single(Server.Query("select FullName from MyGAC where Name = 'Microsoft.VisualBasic' and Version like '10.%' and Num = 1"))
+            Assert.Equal({"4.0.0.0", "System.Data, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"},
+                         Server.Query("select Version, FullName from MyGAC where Name = 'System.Data' and Num = 1").Single())
             Assert.Equal({" ", "1900-01-01 00:00:00.000", "ProductFiles"}, Server.Query("select Status, InstallDate, Name from MySoft where Num = 1").Single())
             Assert.Equal({"Shell Link", 0L, 1L}, Server.Query("select Caption, Control, Insertable from MyCOM where Num = 1").Single())
             Assert.Equal({"KB2758857", 0L}, Server.Query("select HotFixID, ToLast from MyHotfix where Num = 1").Single())

@@ -60,7 +60,9 @@ Public NotInheritable Class StandIn
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Not Server.HasExited Then Server.Kill()
+        Server.Kill()
+        Server.WaitForExit()
         Server.Dispose()
+        Directory.Delete(Folder, True)
     End Sub
 End Class

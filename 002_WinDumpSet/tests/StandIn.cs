@@ -66,6 +66,8 @@ sealed class StandIn : IDisposable
     public void Dispose()
     {
         server.Kill();
+        server.WaitForExit();
         server.Dispose();
+        Directory.Delete(Folder, true);
     }
 }
