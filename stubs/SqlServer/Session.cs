@@ -24,7 +24,7 @@ sealed class Session(TcpClient client, string folder)
     {
         try
         {
-            while (ReadMessage() is var (type, data))
+            while (ReadMessage() is (byte type, byte[] data))
             {
                 try
                 {
@@ -32,7 +32,7 @@ sealed class Session(TcpClient client, string folder)
                     {
                         case PreLogin: Send(PreLoginAnswer()); break;
                         case Login7: Send(Login(data)); break;
-                        case SqlBatch: Send(Execute(Unicode(data, (int)BinaryPrimitives.ReadUInt32LittleEndian(data), data.Length), [], Done(0xFD))); break;
+                        case SqlBatch: Send(Execute(Unicode(data, (int)BinaryPrimitives.ReadUInt32LittleEndian(data), data.Length), [], 0xFD)); break;
                         case Rpc: Send(Call(data)); break;
                         default: throw new NotSupportedException($"TDS message type 0x{type:X2}");
                     }
@@ -40,7 +40,7 @@ sealed class Session(TcpClient client, string folder)
                 catch (Exception ex) when (ex is not IOException)
                 {
                     var answer = new TokenWriter();
-                    answer.Error(0, ex.Message);
+                    answer.Error(ex is SqliteException sqlite ? sqlite.SqliteErrorCode : 0, ex.Message);
                     Send(answer.Done(0xFD, DoneError, 0));
                 }
             }
@@ -137,27 +137,17 @@ sealed class Session(TcpClient client, string folder)
             reader.Byte(); // status flags
             parameters.Add((name, reader.Value()));
         }
-        return Execute((string)parameters[0].value, parameters.Skip(2), Done(0xFE));
+        return Execute((string)parameters[0].value, parameters.Skip(2), 0xFE);
     }
 
-    static Func<long, byte[]> Done(byte token) => count => new TokenWriter().Done(token, DoneCount, count);
-
-    byte[] Execute(string sql, IEnumerable<(string name, object value)> parameters, Func<long, byte[]> done)
+    /// <summary>Runs the statement; the reply ends with the given DONE token and the row count.</summary>
+    byte[] Execute(string sql, IEnumerable<(string name, object value)> parameters, byte doneToken)
     {
         if (db == null) throw new InvalidOperationException("Not logged in.");
         using var command = db.CreateCommand();
         command.CommandText = Rewrite(sql);
         foreach (var (name, value) in parameters) command.Parameters.AddWithValue(name, value);
-        try
-        {
-            return done(command.ExecuteNonQuery());
-        }
-        catch (SqliteException ex)
-        {
-            var answer = new TokenWriter();
-            answer.Error(ex.SqliteErrorCode, ex.Message);
-            return answer.Done(0xFD, DoneError, 0);
-        }
+        return new TokenWriter().Done(doneToken, DoneCount, command.ExecuteNonQuery());
     }
 
     static readonly (Regex pattern, string replacement)[] Rules =
