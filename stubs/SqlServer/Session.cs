@@ -162,7 +162,7 @@ sealed class Session(TcpClient client, string folder)
     ];
 
     /// <summary>Turns the project's SQL Server statements into ones that SQLite takes.</summary>
-    public static string Rewrite(string sql)
+    static string Rewrite(string sql)
     {
         foreach (var (pattern, replacement) in Rules) sql = pattern.Replace(sql, replacement);
         return sql;

@@ -35,16 +35,17 @@ namespace System.Management
             if (file == null || !File.Exists(file)) yield break;
 
             var properties = new Dictionary<string, object>();
-            // Split at \n alone: wmic may end its lines with \r\r\n.
-            foreach (string line in File.ReadAllText(file).Split('\n'))
+            // Split at \n alone and drop every \r: wmic may end its lines with \r\r\n.
+            foreach (string raw in File.ReadAllText(file).Split('\n'))
             {
+                string line = raw.TrimEnd('\r');
                 int equals = line.IndexOf('=');
                 if (equals > 0)
                 {
-                    string value = line.Substring(equals + 1).TrimEnd('\r');
+                    string value = line.Substring(equals + 1);
                     properties[line.Substring(0, equals)] = value.Length == 0 ? null : value;
                 }
-                else if (line.TrimEnd('\r').Length == 0 && properties.Count > 0)
+                else if (line.Length == 0 && properties.Count > 0)
                 {
                     yield return new ManagementObject(properties);
                     properties = new Dictionary<string, object>();
