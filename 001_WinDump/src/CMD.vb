@@ -133,9 +133,10 @@ Class A_Win32_SoftwareFeature
         Vendor As String, _
         Version As String
     ''' <summary>
-    ''' Each property is converted on assignment. A null value becomes 0 for the UInt16 fields,
-    ''' Date.MinValue for InstallDate and Nothing for strings. A value that cannot convert to
-    ''' the field's type throws here, before anything is written.
+    ''' Each property is converted on assignment, InstallDate from WMI's datetime text. A null
+    ''' value becomes 0 for the UInt16 fields, Date.MinValue for InstallDate and Nothing for
+    ''' strings. A value that cannot convert to the field's type throws here, before anything is
+    ''' written.
     ''' </summary>
     Public Sub New(ByVal X As ManagementObject)
         Accesses = X.GetPropertyValue("Accesses")
@@ -143,7 +144,7 @@ Class A_Win32_SoftwareFeature
         Caption = X.GetPropertyValue("Caption")
         Description = X.GetPropertyValue("Description")
         IdentifyingNumber = X.GetPropertyValue("IdentifyingNumber")
-        InstallDate = X.GetPropertyValue("InstallDate")
+        If X.GetPropertyValue("InstallDate") IsNot Nothing Then InstallDate = ManagementDateTimeConverter.ToDateTime(X.GetPropertyValue("InstallDate"))
         InstallState = X.GetPropertyValue("InstallState")
         LastUse = X.GetPropertyValue("LastUse")
         Name = X.GetPropertyValue("Name")
@@ -275,8 +276,8 @@ Class A_Win32_QuickFixEngineering
         ServicePackInEffect As String, _
         Status As String
     ''' <summary>
-    ''' InstalledOn is kept as a string, while InstallDate goes through the Date conversion. A
-    ''' null InstallDate becomes Date.MinValue.
+    ''' InstalledOn is kept as a string, while InstallDate is read from WMI's datetime text. A
+    ''' null InstallDate stays Date.MinValue.
     ''' </summary>
     Public Sub New(ByVal x As ManagementObject)
         Caption = x.GetPropertyValue("Caption")
@@ -284,7 +285,7 @@ Class A_Win32_QuickFixEngineering
         Description = x.GetPropertyValue("Description")
         FixComments = x.GetPropertyValue("FixComments")
         HotFixID = x.GetPropertyValue("HotFixID")
-        InstallDate = x.GetPropertyValue("InstallDate")
+        If x.GetPropertyValue("InstallDate") IsNot Nothing Then InstallDate = ManagementDateTimeConverter.ToDateTime(x.GetPropertyValue("InstallDate"))
         InstalledBy = x.GetPropertyValue("InstalledBy")
         InstalledOn = x.GetPropertyValue("InstalledOn")
         Name = x.GetPropertyValue("Name")
@@ -352,7 +353,7 @@ Class A_Win32_SystemDriver
         DisplayName = x.GetPropertyValue("DisplayName")
         ErrorControl = x.GetPropertyValue("ErrorControl")
         ExitCode = x.GetPropertyValue("ExitCode")
-        InstallDate = x.GetPropertyValue("InstallDate")
+        If x.GetPropertyValue("InstallDate") IsNot Nothing Then InstallDate = ManagementDateTimeConverter.ToDateTime(x.GetPropertyValue("InstallDate"))
         Name = x.GetPropertyValue("Name")
         PathName = x.GetPropertyValue("PathName")
         ServiceSpecificExitCode = x.GetPropertyValue("ServiceSpecificExitCode")
@@ -425,7 +426,7 @@ Class A_Win32_Service
         DisplayName = x.GetPropertyValue("DisplayName")
         ErrorControl = x.GetPropertyValue("ErrorControl")
         ExitCode = x.GetPropertyValue("ExitCode")
-        InstallDate = x.GetPropertyValue("InstallDate")
+        If x.GetPropertyValue("InstallDate") IsNot Nothing Then InstallDate = ManagementDateTimeConverter.ToDateTime(x.GetPropertyValue("InstallDate"))
         Name = x.GetPropertyValue("Name")
         PathName = x.GetPropertyValue("PathName")
         ProcessId = x.GetPropertyValue("ProcessId")

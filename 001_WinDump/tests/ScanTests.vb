@@ -7,9 +7,9 @@ Public Class ScanTests
     Private Shared ReadOnly Wmi As New Dictionary(Of String, String) From {
         {"Win32_SoftwareFeature", "Accesses=0|Attributes=1|Caption=Office|IdentifyingNumber={90120000-0011-0000-0000-0000000FF1CE}|InstallDate=|InstallState=3|Name=ProductFiles|Status=|Vendor=Microsoft"},
         {"Win32_ClassicCOMClassSetting", "AppID=|Caption=Shell Link|ComponentId={00021401-0000-0000-C000-000000000046}|Control=FALSE|Insertable=TRUE"},
-        {"Win32_QuickFixEngineering", "CSName=HOST|HotFixID=KB2758857|InstallDate=|InstalledOn=1/9/2013"},
+        {"Win32_QuickFixEngineering", "CSName=HOST|HotFixID=KB2758857|InstallDate=20130109030000.000000+180|InstalledOn=1/9/2013"},
         {"Win32_SystemDriver", "AcceptStop=TRUE|Name=AFD|ExitCode=0|InstallDate=|Started=TRUE|State=Running|TagId=1"},
-        {"Win32_Service", "Caption=Windows Audio|CheckPoint=0|InstallDate=|Name=AudioSrv|ProcessId=1234|Started=TRUE|State=Running"}}
+        {"Win32_Service", "Caption=Windows Audio|CheckPoint=0|InstallDate=20200301120000.000000-000|Name=AudioSrv|ProcessId=1234|Started=TRUE|State=Running"}}
 
     Private Shared Function MakeWmiData() As String
         Dim Folder As String = TempFolder()
@@ -35,9 +35,9 @@ Public Class ScanTests
                          Server.Query("select Version, FullName from MyGAC where Name = 'System.Data' and Num = 1").Single())
             Assert.Equal({" ", "1900-01-01 00:00:00.000", "ProductFiles"}, Server.Query("select Status, InstallDate, Name from MySoft where Num = 1").Single())
             Assert.Equal({"Shell Link", 0L, 1L}, Server.Query("select Caption, Control, Insertable from MyCOM where Num = 1").Single())
-            Assert.Equal({"KB2758857", 0L}, Server.Query("select HotFixID, ToLast from MyHotfix where Num = 1").Single())
+            Assert.Equal({"KB2758857", Local(2013, 1, 9, 0), 0L}, Server.Query("select HotFixID, InstallDate, ToLast from MyHotfix where Num = 1").Single())
             Assert.Equal({"AFD", 1L, "1900-01-01 00:00:00.000"}, Server.Query("select Name, Started, InstallDate from MyDRV where Num = 1").Single())
-            Assert.Equal({"AudioSrv", 1234L, "1900-01-01 00:00:00.000"}, Server.Query("select Name, ProcessId, InstallDate from MyServ where Num = 1").Single())
+            Assert.Equal({"AudioSrv", 1234L, Local(2020, 3, 1, 12)}, Server.Query("select Name, ProcessId, InstallDate from MyServ where Num = 1").Single())
             Dim Files = Server.Query("select Dir, FileName, MD5 from MyFile where Num = 1 order by i")
             Assert.Equal(2, Files.Count)
             Assert.Equal({Path.Combine(Scan, "sub"), DBNull.Value, DBNull.Value}, Files(0))
@@ -56,6 +56,11 @@ Public Class ScanTests
             Assert.Equal({2L, 0L}, Server.Query("select Num, ToLast from MyHotfix where Num = 2").Single())
         End Using
     End Sub
+
+    ' WMI gives a date as text with its offset from UTC; WinDump stores it in local time.
+    Private Shared Function Local(Year As Integer, Month As Integer, Day As Integer, Hour As Integer) As String
+        Return New DateTime(Year, Month, Day, Hour, 0, 0, DateTimeKind.Utc).ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss.fff")
+    End Function
 
     <Fact>
     Public Sub ServerThatDoesNotAnswerStopsTheRunAfterTheCounterIsRaised()

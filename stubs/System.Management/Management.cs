@@ -2,8 +2,10 @@
 // Only what WinDump calls is here. The instances of a class X are read from the file X.txt in the
 // folder that the environment variable WMI_DATA names, as `wmic path X get /format:list` writes
 // them: Name=Value lines, with blank lines between instances. An empty value is null, as WMI gives;
-// with no variable or no file there are no instances.
+// with no variable or no file there are no instances. ManagementDateTimeConverter reads the datetime
+// values that WMI gives as text.
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.Text.RegularExpressions;
 
@@ -70,6 +72,20 @@ namespace System.Management
             object value;
             properties.TryGetValue(propertyName, out value);
             return value;
+        }
+    }
+
+    public static class ManagementDateTimeConverter
+    {
+        /// <summary>
+        /// WMI's datetime text, yyyyMMddHHmmss.ffffff followed by the offset from UTC in minutes
+        /// (+180, -300), as the local time of this machine.
+        /// </summary>
+        public static DateTime ToDateTime(string dmtfDate)
+        {
+            DateTime time = DateTime.ParseExact(dmtfDate.Substring(0, 21), "yyyyMMddHHmmss.ffffff", CultureInfo.InvariantCulture);
+            int offset = int.Parse(dmtfDate.Substring(21), CultureInfo.InvariantCulture);
+            return DateTime.SpecifyKind(time.AddMinutes(-offset), DateTimeKind.Utc).ToLocalTime();
         }
     }
 }
