@@ -78,7 +78,7 @@ Class CMD_Soft
         IdentifyingNumber_P.Value = IdentifyingNumber
         ' A null WMI date becomes Date.MinValue when assigned to a Date field. SQL Server
         ' datetime cannot hold year 1, so that value is stored as 1 January 1900 instead.
-        InstallDate_P.Value = IIf(InstallDate = Date.MinValue, CDate("#1/1/1900#"), InstallDate)
+        InstallDate_P.Value = IIf(InstallDate = Date.MinValue, #1/1/1900#, InstallDate)
         InstallState_P.Value = InstallState
         LastUse_P.Value = LastUse
         Name_P.Value = Name

@@ -107,7 +107,7 @@ Class CMD_DRV
         ExitCode_R.Value = ExitCode
         ' 1/1/1900 stands in for the year-one date. That date is below the 1753 minimum of SQL
         ' Server datetime and would make the insert fail.
-        InstallDate_R.Value = IIf(InstallDate = "1/1/0001 12:00:00 AM", #1/1/1900#, InstallDate)
+        InstallDate_R.Value = IIf(InstallDate = Date.MinValue, #1/1/1900#, InstallDate)
         Name_R.Value = Name
         PathName_R.Value = PathName
         ServiceSpecificExitCode_R.Value = ServiceSpecificExitCode

@@ -48,10 +48,9 @@ Class CMD_File
         FileName_F.Value = FileName
         Length_F.Value = Length
         ' SQL Server datetime cannot hold dates before 1753, so an unset Date is stored as
-        ' 1/1/1900. The test compares formatted text, so whether it matches depends on the current
-        ' culture.
-        CreationTime_F.Value = IIf(CreationTime.ToString = "1/1/0001 12:00:00 AM", CDate("#1/1/1900#"), CreationTime)
-        LastWriteTime_F.Value = IIf(LastWriteTime.ToString = "1/1/0001 12:00:00 AM", CDate("#1/1/1900#"), LastWriteTime)
+        ' 1/1/1900.
+        CreationTime_F.Value = IIf(CreationTime = Date.MinValue, #1/1/1900#, CreationTime)
+        LastWriteTime_F.Value = IIf(LastWriteTime = Date.MinValue, #1/1/1900#, LastWriteTime)
         Hash_F.Value = Hash
         ' Each row gets the time it was written, so rows from one run have different Date values.
         Date_F.Value = Now
@@ -96,8 +95,8 @@ Class CMD_Dir
     Function Write(ByVal Dir As String, ByVal CreationTime As Date, ByVal LastWriteTime As Date) As Boolean
         Dir_D.Value = Dir
         ' The same 1753 limit applies here: an unset Date becomes 1/1/1900.
-        CreationTime_D.Value = IIf(CreationTime.ToString = "1/1/0001 12:00:00 AM", CDate("#1/1/1900#"), CreationTime)
-        LastWriteTime_D.Value = IIf(LastWriteTime.ToString = "1/1/0001 12:00:00 AM", CDate("#1/1/1900#"), LastWriteTime)
+        CreationTime_D.Value = IIf(CreationTime = Date.MinValue, #1/1/1900#, CreationTime)
+        LastWriteTime_D.Value = IIf(LastWriteTime = Date.MinValue, #1/1/1900#, LastWriteTime)
         Date_D.Value = Now
         For Each p As SqlParameter In CMD_D.Parameters
             If p.Value Is Nothing And p.DbType = DbType.String Then p.Value = " "
@@ -119,7 +118,7 @@ Class CMD_GAC
     Private Name_A As New SqlParameter("@Name", SqlDbType.NVarChar)
     Private Version_A As New SqlParameter("@Version", SqlDbType.NVarChar)
     Private FullName_A As New SqlParameter("@FullName", SqlDbType.NVarChar)
-    Private Date_A As New SqlParameter("@Date", SqlDbType.NVarChar)
+    Private Date_A As New SqlParameter("@Date", SqlDbType.DateTime)
     Private Num_A As New SqlParameter("@Num", SqlDbType.NVarChar)
 
     Sub New(ByVal CN As SqlConnection, ByVal Num As Integer)
@@ -229,7 +228,7 @@ Class CMD_Serv
         ErrorControl_S.Value = ErrorControl
         ExitCode_S.Value = ExitCode
         ' An unset InstallDate is stored as 1/1/1900, because datetime cannot go below 1753.
-        InstallDate_S.Value = IIf(InstallDate = Date.MinValue, CDate("#1/1/1900#"), InstallDate)
+        InstallDate_S.Value = IIf(InstallDate = Date.MinValue, #1/1/1900#, InstallDate)
         Name_S.Value = Name
         PathName_S.Value = PathName
         ProcessId_S.Value = ProcessId

@@ -22,6 +22,10 @@ Module Programs
 
     ''' <summary>Runs the program with the given standard input (and WMI_DATA, where given) and returns what it printed.</summary>
     Public Function Run(Registry As String, Input As String, WmiData As String, Exe As String, ParamArray Args() As String) As String
+        Return Run(StartInfo(Registry, WmiData, Exe, Args), Input)
+    End Function
+
+    Public Function StartInfo(Registry As String, WmiData As String, Exe As String, ParamArray Args() As String) As ProcessStartInfo
         Dim Info As New ProcessStartInfo("mono") With {.WorkingDirectory = Bin, .UseShellExecute = False,
             .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
         Info.ArgumentList.Add(Exe)
@@ -30,6 +34,10 @@ Module Programs
         Next
         Info.Environment("MONO_REGISTRY_PATH") = Registry
         If WmiData IsNot Nothing Then Info.Environment("WMI_DATA") = WmiData
+        Return Info
+    End Function
+
+    Public Function Run(Info As ProcessStartInfo, Input As String) As String
         Using P As Process = Process.Start(Info)
             P.StandardInput.Write(Input)
             P.StandardInput.Close()

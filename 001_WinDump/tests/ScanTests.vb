@@ -63,6 +63,28 @@ Public Class ScanTests
     End Function
 
     <Fact>
+    Public Sub UnsetDatesAreStoredAs1900UnderAnyCulture()
+        Using Server As New StandIn()
+            Dim Registry As String = TempFolder(), Scan As String = "/dev/shm/windump-" & Path.GetRandomFileName()
+            ' tmpfs keeps a file time in the year 1, which the file systems on disk do not.
+            Directory.CreateDirectory(Scan)
+            File.WriteAllText(Path.Combine(Scan, "a.txt"), "hello")
+            File.SetLastWriteTimeUtc(Path.Combine(Scan, "a.txt"), Date.MinValue)
+            Run(Registry, "N" & vbLf, Nothing, "WinDumpSet.exe", Server.ConnectionString)
+            Dim Info As ProcessStartInfo = StartInfo(Registry, MakeWmiData(), "WinDump.exe", Scan)
+            ' The Thai culture counts years from the Buddhist era; in UTC the file's times are Date.MinValue.
+            Info.Environment("LC_ALL") = "th_TH.UTF-8" : Info.Environment("TZ") = "UTC"
+
+            Run(Info, "")
+            Directory.Delete(Scan, True)
+
+            Dim Unset As String = "1900-01-01 00:00:00.000"
+            Assert.Equal({Unset, Unset, Unset, Unset}, Server.Query("select s.InstallDate, d.InstallDate, f.CreationTime, f.LastWriteTime from MySoft s, MyDRV d, MyFile f").Single())
+            Assert.StartsWith(Date.UtcNow.Year & "-", Server.Query("select Date from MyGAC").First()(0))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ServerThatDoesNotAnswerStopsTheRunAfterTheCounterIsRaised()
         Dim Registry As String = TempFolder()
         Using Server As New StandIn()
