@@ -23,11 +23,12 @@ Friend Class A_FileInfo
     'Получить  байтовый массив, описывающий контрольную сумму  файла.
     Public Function GetHash(ByVal FileName As String) As Byte()
         Try
-            Dim M5 As MD5 = MD5.Create
-            ' Shared for reading only, so a file another process holds open for writing fails and
-            ' falls to the catch.
-            Using D As New System.IO.FileStream(FileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-                Return M5.ComputeHash(D)
+            Using M5 As MD5 = MD5.Create
+                ' Shared for reading only, so a file another process holds open for writing fails and
+                ' falls to the catch.
+                Using D As New System.IO.FileStream(FileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+                    Return M5.ComputeHash(D)
+                End Using
             End Using
         Catch ex As Exception
             ' A 16-byte array, the MD5 digest length, so every row gets a hash of the same size.
