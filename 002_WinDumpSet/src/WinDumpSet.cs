@@ -279,8 +279,9 @@ namespace WinDumpSet
                 Console.WriteLine("Программа проинициализирована." + "\r\n" + "Выполнить запоминание состояния системы сейчас (Y/N) ?");
                 string S = Console.ReadLine();
                 // Only an exact "Y" or "y" starts the scan, and any other input just ends the
-                // program.
-                if (S == "Y" | S == "y") Process.Start(Environment.CurrentDirectory + "\\WinDump.exe");
+                // program. WinDump.exe is started from this program's folder, and runs there.
+                if (S == "Y" | S == "y") Process.Start(new ProcessStartInfo(AppDomain.CurrentDomain.BaseDirectory + "WinDump.exe")
+                    { WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory });
             }
         }
     }

@@ -1,5 +1,6 @@
 using System;
 using System.Diagnostics;
+using System.IO;
 using System.Linq;
 using System.Threading;
 using Xunit;
@@ -50,16 +51,18 @@ public class SetupTests
         Assert.Equal(server.ConnectionString(), StandIn.Registry(registry)["WinDump_CN"]);
     }
 
-    [Fact]
-    public void AnsweringYesStartsTheScanNumberedOne()
+    [Theory]
+    [InlineData(false)]
+    [InlineData(true)]
+    public void AnsweringYesStartsTheScanNumberedOne(bool fromAnotherFolder)
     {
         using var server = new StandIn();
         var registry = Programs.TempFolder();
-        var info = Programs.StartInfo(registry, "WinDumpSet.exe", server.ConnectionString());
+        var info = Programs.StartInfo(registry, Path.Combine(Programs.Bin, "WinDumpSet.exe"), server.ConnectionString());
+        if (fromAnotherFolder) info.WorkingDirectory = Programs.TempFolder();
         // In a process group of its own, so that WinDump, which it starts, is stopped with it.
         info.FileName = "setsid";
         info.ArgumentList.Insert(0, "mono");
-        info.Environment["MONO_PATH"] = Programs.Bin;
         using var setup = Process.Start(info);
         try
         {
