@@ -144,7 +144,7 @@ Class A_Win32_SoftwareFeature
         Caption = X.GetPropertyValue("Caption")
         Description = X.GetPropertyValue("Description")
         IdentifyingNumber = X.GetPropertyValue("IdentifyingNumber")
-        If X.GetPropertyValue("InstallDate") IsNot Nothing Then InstallDate = ManagementDateTimeConverter.ToDateTime(X.GetPropertyValue("InstallDate"))
+        InstallDate = WmiDate(X.GetPropertyValue("InstallDate"))
         InstallState = X.GetPropertyValue("InstallState")
         LastUse = X.GetPropertyValue("LastUse")
         Name = X.GetPropertyValue("Name")
@@ -285,7 +285,7 @@ Class A_Win32_QuickFixEngineering
         Description = x.GetPropertyValue("Description")
         FixComments = x.GetPropertyValue("FixComments")
         HotFixID = x.GetPropertyValue("HotFixID")
-        If x.GetPropertyValue("InstallDate") IsNot Nothing Then InstallDate = ManagementDateTimeConverter.ToDateTime(x.GetPropertyValue("InstallDate"))
+        InstallDate = WmiDate(x.GetPropertyValue("InstallDate"))
         InstalledBy = x.GetPropertyValue("InstalledBy")
         InstalledOn = x.GetPropertyValue("InstalledOn")
         Name = x.GetPropertyValue("Name")
@@ -353,7 +353,7 @@ Class A_Win32_SystemDriver
         DisplayName = x.GetPropertyValue("DisplayName")
         ErrorControl = x.GetPropertyValue("ErrorControl")
         ExitCode = x.GetPropertyValue("ExitCode")
-        If x.GetPropertyValue("InstallDate") IsNot Nothing Then InstallDate = ManagementDateTimeConverter.ToDateTime(x.GetPropertyValue("InstallDate"))
+        InstallDate = WmiDate(x.GetPropertyValue("InstallDate"))
         Name = x.GetPropertyValue("Name")
         PathName = x.GetPropertyValue("PathName")
         ServiceSpecificExitCode = x.GetPropertyValue("ServiceSpecificExitCode")
@@ -426,7 +426,7 @@ Class A_Win32_Service
         DisplayName = x.GetPropertyValue("DisplayName")
         ErrorControl = x.GetPropertyValue("ErrorControl")
         ExitCode = x.GetPropertyValue("ExitCode")
-        If x.GetPropertyValue("InstallDate") IsNot Nothing Then InstallDate = ManagementDateTimeConverter.ToDateTime(x.GetPropertyValue("InstallDate"))
+        InstallDate = WmiDate(x.GetPropertyValue("InstallDate"))
         Name = x.GetPropertyValue("Name")
         PathName = x.GetPropertyValue("PathName")
         ProcessId = x.GetPropertyValue("ProcessId")
@@ -455,3 +455,13 @@ Class A_Win32_Service
 
     End Function
 End Class
+Module WmiValues
+    ''' <summary>
+    ''' WMI gives a datetime as text (yyyyMMddHHmmss.ffffff and the offset from UTC); a null one
+    ''' stays Date.MinValue.
+    ''' </summary>
+    Function WmiDate(ByVal Value As Object) As Date
+        If Value Is Nothing Then Return Date.MinValue
+        Return ManagementDateTimeConverter.ToDateTime(Value)
+    End Function
+End Module
