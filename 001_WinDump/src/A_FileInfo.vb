@@ -12,7 +12,7 @@ Friend Class A_FileInfo
         Dir = F.FullName : FileName = F.Name
         CreationTime = F.CreationTime : LastWriteTime = F.LastWriteTime : Length = F.Length
         ' The whole file is read here, in the constructor, before Save is called.
-        Hash = GetHash(F.FullName.ToString)
+        Hash = GetHash(F.FullName)
     End Sub
 
     'ЗАписать в базу

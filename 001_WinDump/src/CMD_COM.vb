@@ -24,15 +24,15 @@ Class CMD_COM
     Private AutoTreatAsClsid_C As New SqlParameter("@AutoTreatAsClsid", SqlDbType.NVarChar)
     Private Caption_C As New SqlParameter("@Caption", SqlDbType.NVarChar)
     Private ComponentId_C As New SqlParameter("@ComponentId", SqlDbType.NVarChar)
-    Private Control_C As New SqlParameter("Control", SqlDbType.Bit)
+    Private Control_C As New SqlParameter("@Control", SqlDbType.Bit)
     Private DefaultIcon_C As New SqlParameter("@DefaultIcon", SqlDbType.NVarChar)
     Private Description_C As New SqlParameter("@Description", SqlDbType.NVarChar)
     Private InprocHandler_C As New SqlParameter("@InprocHandler", SqlDbType.NVarChar)
     Private InprocHandler32_C As New SqlParameter("@InprocHandler32", SqlDbType.NVarChar)
     Private InprocServer_C As New SqlParameter("@InprocServer", SqlDbType.NVarChar)
     Private InprocServer32_C As New SqlParameter("@InprocServer32", SqlDbType.NVarChar)
-    Private Insertable_C As New SqlParameter("Insertable", SqlDbType.Bit)
-    Private JavaClass_C As New SqlParameter("JavaClass", SqlDbType.NVarChar)
+    Private Insertable_C As New SqlParameter("@Insertable", SqlDbType.Bit)
+    Private JavaClass_C As New SqlParameter("@JavaClass", SqlDbType.NVarChar)
     Private LocalServer_C As New SqlParameter("@LocalServer", SqlDbType.NVarChar)
     Private LocalServer32_C As New SqlParameter("@LocalServer32", SqlDbType.NVarChar)
     Private LongDisplayName_C As New SqlParameter("@LongDisplayName", SqlDbType.NVarChar)
@@ -45,8 +45,8 @@ Class CMD_COM
     Private TypeLibraryId_C As New SqlParameter("@TypeLibraryId", SqlDbType.NVarChar)
     Private Version_C As New SqlParameter("@Version", SqlDbType.NVarChar)
     Private VersionIndependentProgId_C As New SqlParameter("@VersionIndependentProgId", SqlDbType.NVarChar)
-    Private Date_C As New SqlParameter("Date", SqlDbType.DateTime)
-    Private Num_C As New SqlParameter("Num", SqlDbType.Int)
+    Private Date_C As New SqlParameter("@Date", SqlDbType.DateTime)
+    Private Num_C As New SqlParameter("@Num", SqlDbType.Int)
     ''' <summary>
     ''' The connection is not opened here, and ExecuteNonQuery needs it open when Write runs. Num is
     ''' fixed for the life of the instance, so every row written through it carries the same
@@ -143,7 +143,7 @@ Class CMD_COM
         VersionIndependentProgId_C.Value = VersionIndependentProgId
         ' This is the local time of each call, so rows of one snapshot get slightly different
         ' [Date] values; [Num] is what groups them.
-        Date_C.value = Now
+        Date_C.Value = Now
         ' ADO.NET treats a parameter whose Value is Nothing as not supplied, and the statement
         ' then fails, so a missing string is sent as a single space. An empty string is not
         ' Nothing and is sent unchanged. Only string-typed parameters are touched, since the

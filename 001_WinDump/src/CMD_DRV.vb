@@ -9,7 +9,7 @@ Class CMD_DRV
     ''' is added. That links each row to the previous one for that driver or service, or sets it to
     ''' NULL when the Name is new.
     ''' </summary>
-    Private CMD_R As New SQLCommand("INSERT [MyDRV] ([AcceptPause] ,[AcceptStop] ,[Caption] ,[CreationClassName] " & _
+    Private CMD_R As New SqlCommand("INSERT [MyDRV] ([AcceptPause] ,[AcceptStop] ,[Caption] ,[CreationClassName] " & _
 ",[Description] ,[DesktopInteract],[DisplayName], [ErrorControl] ,[ExitCode] ,[InstallDate] ,[Name] " & _
 ",[PathName] ,[ServiceSpecificExitCode] ,[ServiceType],[Started] ,[StartMode] ,[StartName] ,[State] " & _
 ",[Status] ,[SystemCreationClassName] ,[SystemName],[TagId] ,[Date] ,[ToLast] ,[Num])SELECT " & _

@@ -47,7 +47,7 @@ Class CMD_Hotfix
                           ByVal Description As String, _
                           ByVal FixComments As String, _
                           ByVal HotFixID As String, _
-                          ByVal [InstallDate] As Date, _
+                          ByVal InstallDate As Date, _
                           ByVal InstalledBy As String, _
                           ByVal InstalledOn As String, _
                           ByVal Name As String, _
@@ -60,7 +60,7 @@ Class CMD_Hotfix
         HotFixID_H.Value = HotFixID
         ' Date.MinValue cannot be stored in SQL Server datetime, which starts in 1753, so an unset
         ' install date is written as 1/1/1900.
-        InstallDate_H.Value = IIf([InstallDate] = Date.MinValue, #1/1/1900#, [InstallDate])
+        InstallDate_H.Value = IIf(InstallDate = Date.MinValue, #1/1/1900#, InstallDate)
         InstalledBy_H.Value = InstalledBy
         InstalledOn_H.Value = InstalledOn
         Name_H.Value = Name

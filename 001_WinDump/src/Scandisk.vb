@@ -4,8 +4,6 @@ Imports System.IO
 Imports System.Collections
 Imports System.ComponentModel
 Imports System.Management
-Imports System.CodeDom
-Imports System.CodeDom.Compiler
 Imports System.Reflection
 Imports System.Data.SqlClient
 

@@ -1,7 +1,5 @@
 Imports System
-Imports System.Security.Cryptography
 Imports System.Data
-Imports System.Management
 Imports System.Data.SqlClient
 
 ''' <summary>
