@@ -26,11 +26,11 @@ Module Scandisk
         StartTime = Now()
 
         '1. Управление сканированием дисков и реестраколлекцией
-        Dim clv As System.Collections.ObjectModel.ReadOnlyCollection(Of String)
-        clv = My.Application.CommandLineArgs
+        Dim Args As System.Collections.ObjectModel.ReadOnlyCollection(Of String)
+        Args = My.Application.CommandLineArgs
         ' Matching is exact and case-sensitive, so "/help" is taken as a drive argument. Help
         ' exits before the run counter is raised.
-        If clv.Contains("/?") Or clv.Contains("/Help") Or clv.Contains("/H") Or clv.Contains("/h") Then
+        If Args.Contains("/?") Or Args.Contains("/Help") Or Args.Contains("/H") Or Args.Contains("/h") Then
             Console.WriteLine("Фазы работы:")
             Console.WriteLine("1.Запоминает состояние GAC.")
             Console.WriteLine("2.Запоминает инсталлированные программные пакеты.")
@@ -68,15 +68,15 @@ Module Scandisk
 
 
         Console.WriteLine("2.СКАНИРОВАНИЕ ПРОГРАММ ****************************************")
-        Dim SF1 As New SelectQuery("select * from Win32_SoftwareFeature")
-        Dim searcher1 As New ManagementObjectSearcher(SF1)
-        If searcher1 Is Nothing Then Console.WriteLine("Не удалось инициализировать WMI класс Win32_SoftwareFeature.")
-        For Each entry As ManagementObject In searcher1.Get()
+        Dim SF2 As New SelectQuery("select * from Win32_SoftwareFeature")
+        Dim searcher2 As New ManagementObjectSearcher(SF2)
+        If searcher2 Is Nothing Then Console.WriteLine("Не удалось инициализировать WMI класс Win32_SoftwareFeature.")
+        For Each entry As ManagementObject In searcher2.Get()
             Dim A1 As New A_Win32_SoftwareFeature(entry)
             If Not A1.Save(CMD_Soft) Then Exit For
             A1 = Nothing
         Next entry
-        SF1 = Nothing : searcher1 = Nothing
+        SF2 = Nothing : searcher2 = Nothing
 
 
         Console.WriteLine("3.СКАНИРОВАНИЕ COM-обьектов ************************************")
@@ -129,10 +129,10 @@ Module Scandisk
 
         Console.WriteLine("7.СКАНИРОВАНИЕ ДИСКОВ ******************************************")
         'Сканировать заданные диски (если не задано, то все)
-        If clv.Count > 0 Then
+        If Args.Count > 0 Then
             Dim Start As String
-            For i = 0 To clv.Count - 1
-                Start = clv(i).Replace("\", "").Replace(":", ":\")
+            For i = 0 To Args.Count - 1
+                Start = Args(i).Replace("\", "").Replace(":", ":\")
                 ' A failed save skips all remaining drives.
                 If Not ScanDir(Start) Then Exit For
             Next
@@ -151,29 +151,29 @@ Module Scandisk
     'Проверяет существованеи ветки 
     'Вызывающая программа должна создать в ветке ..\ZENLAVEL значение WinDump.
     Public Function CN_Exists() As Boolean
-        Dim Reg, VB As Microsoft.Win32.RegistryKey, i As Integer
+        Dim Reg, Key As Microsoft.Win32.RegistryKey, Num As Integer
         Try
             Reg = My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE", False)
             ' Opened writable because the run counter below is written back.
-            VB = Reg.OpenSubKey("ZENLAVEL", True)
+            Key = Reg.OpenSubKey("ZENLAVEL", True)
         Catch ex As Exception
             Console.WriteLine("Нет доступа к реестру: " + ex.Message)
             Console.ReadLine() : Return False
         End Try
 
         ' WinDump_CN must exist; without it nothing is scanned and the counter is not touched.
-        If VB Is Nothing OrElse VB.GetValue("WinDump_CN") Is Nothing Then
+        If Key Is Nothing OrElse Key.GetValue("WinDump_CN") Is Nothing Then
             Console.WriteLine("Не задан ConnectionString к базе. Предварительно следует вызвать программу WinDumpSet.exe, которой параметром задать строку подключения к SQL-серверу.")
             Console.ReadLine() : Return False
         Else
-            CN.ConnectionString = VB.GetValue("WinDump_CN").ToString
+            CN.ConnectionString = Key.GetValue("WinDump_CN").ToString
         End If
 
         ' A missing WinDump value reads as 0, so the first run is 1. The counter is raised before
         ' SQL is reached, so a failed connection still uses up a number.
-        VB.SetValue("WinDump", CInt(VB.GetValue("WinDump")) + 1) 'Считать номер сканирования.
-        ' i is the run number given to every CMD_ object, so all rows of one run share it.
-        i = CInt(VB.GetValue("WinDump")) : VB.Close() : Reg.Close()
+        Key.SetValue("WinDump", CInt(Key.GetValue("WinDump")) + 1) 'Считать номер сканирования.
+        ' Num is the run number given to every CMD_ object, so all rows of one run share it.
+        Num = CInt(Key.GetValue("WinDump")) : Key.Close() : Reg.Close()
 
         Try : CN.Open() : Catch ex As Exception
             Console.WriteLine("Не удалось войти в SQL-сервер: " + ex.Message)
@@ -181,10 +181,10 @@ Module Scandisk
         End Try
 
         Try
-            CMD_File = New CMD_File(CN, i) : CMD_Dir = New CMD_Dir(CN, i)
-            CMD_COM = New CMD_COM(CN, i) : CMD_DRV = New CMD_DRV(CN, i)
-            CMD_GAC = New CMD_GAC(CN, i) : CMD_Serv = New CMD_Serv(CN, i)
-            CMD_Hot = New CMD_Hotfix(CN, i) : CMD_Soft = New CMD_Soft(CN, i)
+            CMD_File = New CMD_File(CN, Num) : CMD_Dir = New CMD_Dir(CN, Num)
+            CMD_COM = New CMD_COM(CN, Num) : CMD_DRV = New CMD_DRV(CN, Num)
+            CMD_GAC = New CMD_GAC(CN, Num) : CMD_Serv = New CMD_Serv(CN, Num)
+            CMD_Hot = New CMD_Hotfix(CN, Num) : CMD_Soft = New CMD_Soft(CN, Num)
         Catch ex As Exception
             Console.WriteLine("Не удалось инициализировать ADO.NET: " + ex.Message)
             Console.ReadLine() : Return False
