@@ -6,7 +6,6 @@ using Microsoft.Win32;
 
 namespace WinDumpSet
 {
-    [Microsoft.VisualBasic.CompilerServices.StandardModule]
     internal static class WinDumpSet
     {
         /// <summary>
@@ -207,9 +206,8 @@ namespace WinDumpSet
             Console.WriteLine();
             ReadOnlyCollection<string> args = My.MyProject.Application.CommandLineArgs;
             // A help request is any single argument that matches one of these switches, or no
-            // arguments at all. The non-short-circuit | is harmless because Contains works on an
-            // empty collection.
-            if (args.Count == 0 | args.Contains("/?") | args.Contains("?") | args.Contains("/Help") | args.Contains("Help") | args.Contains("/H") | args.Contains("H") | args.Contains("/h") | args.Contains("h"))
+            // arguments at all.
+            if (args.Count == 0 || args.Contains("/?") || args.Contains("?") || args.Contains("/Help") || args.Contains("Help") || args.Contains("/H") || args.Contains("H") || args.Contains("/h") || args.Contains("h"))
             {
                 Console.WriteLine("Программа принимает один параметр - строка подключения к SQL-серверу, например:");
                 Console.WriteLine("\"Data Source=sqlserver.example;Initial Catalog=ScanDisk;Integrated Security=True\"");
@@ -280,7 +278,7 @@ namespace WinDumpSet
                 string S = Console.ReadLine();
                 // Only an exact "Y" or "y" starts the scan, and any other input just ends the
                 // program. WinDump.exe is started from this program's folder, and runs there.
-                if (S == "Y" | S == "y") Process.Start(new ProcessStartInfo(AppDomain.CurrentDomain.BaseDirectory + "WinDump.exe")
+                if (S == "Y" || S == "y") Process.Start(new ProcessStartInfo(AppDomain.CurrentDomain.BaseDirectory + "WinDump.exe")
                     { WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory });
             }
         }
